@@ -222,7 +222,7 @@ Module Module1
                     Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " failed with the error message: " & xmlStatus)
                     writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " failed with the error message: " & xmlStatus)
                 End If
-            Else 'there was a failure with the initial call. We will wait 30 seconds and try two more times to get the record
+            Else 'there was a failure with the initial call. We will wait 30 seconds and try three more times to get the record
 
                 Console.WriteLine("The UPS call failed, we will try three more times")
                 writeLogFile("The UPS call failed, we will try three more times")
@@ -242,7 +242,6 @@ Module Module1
                         _totalSuccessfulRecords = _totalSuccessfulRecords + 1
                         Exit For
                     End If
-                    i = i + 1
                 Next
             End If
         Next
