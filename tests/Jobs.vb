@@ -1,0 +1,70 @@
+''' <summary>
+''' Starts the built programs as a user does, with dotnet and their dll, in a fresh folder with
+''' standard input closed, and the UPS stand-in once for the test classes that use it.
+''' </summary>
+Public Class Jobs
+    Implements IDisposable
+
+    Public Const Delivered As String = "1Z0A1B2C0300000001"
+    Public Const InTransit As String = "1Z0A1B2C0200000002"
+    Public Const DeliveredUnsigned As String = "1Z0A1B2C0100000003"
+    Public Const Unknown As String = "1Z0A1B2C0900000009"
+    Public Const CsvHeader As String = "~TrackingNumber,Status,ShipDate,ShipToCity,ShipToStateProv,ShipToCountry,ServiceLevelDescription,PackageWeight,WeightMeasure,NumberOfPackagesInShipment,NextScheduledDelivery,DeliveredDate,DeliveredTime,DeliveredToCity,DeliveredToStateProv,DeliveredToCountry,ReceivedBy,DeliveredLocation,CustomerName,CustomerAttentionName,CustomerAddress1,CustomerAddress2,CustomerAddress3,CustomerPolDiv3,CustomerPostalCode,CODStatus,CODControlNumber,CODAmount,CODCurrencyType,Number of reference numbers,Reference Numbers:"
+    Public Const DeliveredRow As String = "1Z0A1B2C0300000001,Delivered,20261201,DENVER,CO,US,GROUND,5.00,LBS,1,,20261204,143000,AURORA,CO,US,JONES,FRONT DOOR,,,,,,,,,,,,2,""PO4471,INV8820"""
+    Public Const InTransitRow As String = "1Z0A1B2C0200000002,In Transit,20261210,AUSTIN,TX,US,2ND DAY AIR,12.50,LBS,1,,,,,,,,,,,,,,,,,,,,1,""PO5102"""
+
+    Private Shared ReadOnly Root As New DirectoryInfo(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", ".."))
+    Private Shared ReadOnly Configuration As String = New DirectoryInfo(AppContext.BaseDirectory).Parent.Name
+    Private Shared standIn As Process
+    Private Shared users As Integer
+
+    Public Sub New()
+        SyncLock GetType(Jobs)
+            users += 1
+            If standIn Is Nothing Then
+                standIn = Start(Built("stubs/UPSTrack", "UPSTrack"), AppContext.BaseDirectory)
+                standIn.StandardOutput.ReadLine() ' its first line says that it listens
+            End If
+        End SyncLock
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SyncLock GetType(Jobs)
+            users -= 1
+            If users = 0 Then
+                standIn.Kill()
+                standIn.WaitForExit()
+                standIn = Nothing
+            End If
+        End SyncLock
+    End Sub
+
+    Public Shared Function Built(folder As String, name As String) As String
+        Return Path.Combine(Root.FullName, folder, "bin", Configuration, "net10.0", name & ".dll")
+    End Function
+
+    Public Shared Function NewFolder(ParamArray inputLines() As String) As String
+        Dim folder As String = Directory.CreateTempSubdirectory("ups-job-").FullName
+        File.WriteAllLines(Path.Combine(folder, "input.txt"), inputLines)
+        Return folder
+    End Function
+
+    ''' <summary>Runs the program to its end and returns what it printed.</summary>
+    Public Shared Function Run(dll As String, folder As String, ParamArray args() As String) As String
+        Dim program As Process = Start(dll, folder, args)
+        Dim printed As String = program.StandardOutput.ReadToEnd()
+        program.WaitForExit()
+        Return printed
+    End Function
+
+    Private Shared Function Start(dll As String, folder As String, ParamArray args() As String) As Process
+        Dim info As New ProcessStartInfo("dotnet") With {.WorkingDirectory = folder, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        info.ArgumentList.Add(dll)
+        For Each arg As String In args
+            info.ArgumentList.Add(arg)
+        Next
+        Dim program As Process = Process.Start(info)
+        program.StandardInput.Close()
+        Return program
+    End Function
+End Class

@@ -1,0 +1,83 @@
+''' <summary>The jobs of TimeToTrackUPS in ../shared/JOBS.md, each run as a user runs it.</summary>
+Public Class TimeToTrackUPSTests
+    Implements IClassFixture(Of Jobs)
+
+    Private Shared ReadOnly Program As String = Jobs.Built("001_TimeToTrackUPS/src", "TimeToTrackUPS")
+
+    Private Shared Function LogOf(folder As String) As String
+        Return File.ReadAllText(Directory.GetFiles(folder, "*.log").Single())
+    End Function
+
+    <Fact>
+    Public Sub NoArgumentsPrintsANoticeAndWaitsForAKey()
+        Dim printed As String = Jobs.Run(Program, Jobs.NewFolder())
+        Assert.Contains("No Event argments were passed", printed)
+        Assert.EndsWith("Press enter to exit", printed)
+    End Sub
+
+    <Fact>
+    Public Sub OneArgumentIsHelpInAnyCaseOrRejected()
+        Dim folder As String = Jobs.NewFolder()
+        Dim help As String = Jobs.Run(Program, folder, "-HELP")
+        Assert.StartsWith("Welcome to the help file", help)
+        Assert.Contains("Command Line Format", help)
+        Assert.Contains("The command you entered Is Not valid, use the -help switch for help", Jobs.Run(Program, folder, "-x"))
+    End Sub
+
+    <Fact>
+    Public Sub AWrongArgumentCountIsRejected()
+        Dim printed As String = Jobs.Run(Program, Jobs.NewFolder(), "input.txt", "out.xml")
+        Assert.Contains("The command you entered is not valid, use the -help switch for help", printed)
+    End Sub
+
+    <Fact>
+    Public Sub TracksAListQuietly()
+        Dim folder As String = Jobs.NewFolder("T" & Jobs.Delivered, Jobs.InTransit, Jobs.DeliveredUnsigned, Jobs.Unknown)
+        Dim printed As String = Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv")
+        Assert.Contains("1: The tracking number:" & Jobs.Delivered & " processed successfully", printed)
+        Assert.Contains("2: The tracking number:" & Jobs.InTransit & " processed successfully", printed)
+        Assert.Contains("3: The tracking number:" & Jobs.DeliveredUnsigned & " processed successfully", printed)
+        ' The status is read from a Shipment element, which a failure reply lacks: no message.
+        Assert.Contains("4: The tracking number:" & Jobs.Unknown & " failed with the error message: " & Environment.NewLine, printed)
+        Assert.DoesNotContain("Access Request XML is:", printed)
+        Assert.Contains("The application processed 4 records", printed)
+        Assert.Contains("The application successfully returned 3 records", printed)
+        Dim xml As String = File.ReadAllText(Path.Combine(folder, "out.xml"))
+        Assert.Equal(3, xml.Split("<TrackResponse>").Length - 1)
+        Assert.Contains(Environment.NewLine & "    <Response>" & Environment.NewLine & "        <ResponseStatusCode>1<", xml)
+        ' The delivered shipment with no SignedForByName gets no row.
+        Assert.Equal({Jobs.CsvHeader, Jobs.DeliveredRow, Jobs.InTransitRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
+        Assert.Contains("The application successfully returned 3 records", LogOf(folder))
+    End Sub
+
+    <Fact>
+    Public Sub TracksWithVerbosity()
+        Dim folder As String = Jobs.NewFolder("T" & Jobs.InTransit)
+        Dim printed As String = Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv", "-v")
+        Assert.Contains("Removing the leading 'T', the new tracking number is " & Jobs.InTransit, printed)
+        Assert.Contains("Access Request XML is: <?xml", printed)
+        Assert.Contains("Response XML is: <TrackResponse>", printed)
+        Assert.Contains("1: The tracking number:" & Jobs.InTransit & " processed successfully", printed)
+    End Sub
+
+    <Fact>
+    Public Sub AMissingInputFileWritesNothing()
+        Dim folder As String = Jobs.NewFolder()
+        Dim printed As String = Jobs.Run(Program, folder, "missing.txt", "out.xml", "out.csv")
+        Assert.Contains("The file you specified as an inputFile could not be found, be sure to include the complete file path.", printed)
+        Assert.Contains("The application processed 0 records", printed)
+        Assert.Contains("The application successfully returned 0 records", printed)
+        Assert.False(File.Exists(Path.Combine(folder, "out.xml")))
+        Assert.False(File.Exists(Path.Combine(folder, "out.csv")))
+        Assert.Contains("could not be found", LogOf(folder))
+    End Sub
+
+    <Fact>
+    Public Sub ASecondRunAppendsTheCsvAndRecreatesTheXml()
+        Dim folder As String = Jobs.NewFolder(Jobs.InTransit)
+        Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv")
+        Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv")
+        Assert.Equal({Jobs.CsvHeader, Jobs.InTransitRow, Jobs.InTransitRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
+        Assert.Equal(1, File.ReadAllText(Path.Combine(folder, "out.xml")).Split("<TrackResponse>").Length - 1)
+    End Sub
+End Class
