@@ -57,6 +57,27 @@ Public Class Jobs
         Return printed
     End Function
 
+    Public Shared Sub AssertVerbose(printed As String)
+        Assert.Contains("Removing the leading 'T', the new tracking number is " & InTransit, printed)
+        Assert.Contains("Access Request XML is: <?xml", printed)
+        Assert.Contains("Response XML is: <TrackResponse>", printed)
+        Assert.Contains("1: The tracking number:" & InTransit & " processed successfully", printed)
+    End Sub
+
+    Public Shared Sub AssertNothingWritten(folder As String, printed As String)
+        Assert.Contains("The file you specified as an inputFile could not be found, be sure to include the complete file path.", printed)
+        Assert.Contains("The application processed 0 records", printed)
+        Assert.Contains("The application successfully returned 0 records", printed)
+        Assert.False(File.Exists(Path.Combine(folder, "out.xml")))
+        Assert.False(File.Exists(Path.Combine(folder, "out.csv")))
+    End Sub
+
+    ''' <summary>After two runs on the in-transit number: one header and two rows, one reply.</summary>
+    Public Shared Sub AssertAppendedAndRecreated(folder As String)
+        Assert.Equal({CsvHeader, InTransitRow, InTransitRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
+        Assert.Equal(1, File.ReadAllText(Path.Combine(folder, "out.xml")).Split("<TrackResponse>").Length - 1)
+    End Sub
+
     Private Shared Function Start(dll As String, folder As String, ParamArray args() As String) As Process
         Dim info As New ProcessStartInfo("dotnet") With {.WorkingDirectory = folder, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         info.ArgumentList.Add(dll)

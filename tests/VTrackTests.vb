@@ -51,21 +51,14 @@ Public Class VTrackTests
     Public Sub TracksWithVerbosity()
         Dim folder As String = Jobs.NewFolder("T" & Jobs.InTransit)
         Dim printed As String = Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv", "out.log", "-v")
-        Assert.Contains("Removing the leading 'T', the new tracking number is " & Jobs.InTransit, printed)
-        Assert.Contains("Access Request XML is: <?xml", printed)
-        Assert.Contains("Response XML is: <TrackResponse>", printed)
-        Assert.Contains("1: The tracking number:" & Jobs.InTransit & " processed successfully", printed)
+        Jobs.AssertVerbose(printed)
     End Sub
 
     <Fact>
     Public Sub AMissingInputFileWritesNothing()
         Dim folder As String = Jobs.NewFolder()
         Dim printed As String = Jobs.Run(Program, folder, "missing.txt", "out.xml", "out.csv", "out.log")
-        Assert.Contains("The file you specified as an inputFile could not be found, be sure to include the complete file path.", printed)
-        Assert.Contains("The application processed 0 records", printed)
-        Assert.Contains("The application successfully returned 0 records", printed)
-        Assert.False(File.Exists(Path.Combine(folder, "out.xml")))
-        Assert.False(File.Exists(Path.Combine(folder, "out.csv")))
+        Jobs.AssertNothingWritten(folder, printed)
         Assert.Contains("could not be found", File.ReadAllText(Path.Combine(folder, "out.log")))
     End Sub
 
@@ -74,7 +67,6 @@ Public Class VTrackTests
         Dim folder As String = Jobs.NewFolder(Jobs.InTransit)
         Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv", "out.log")
         Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv", "out.log")
-        Assert.Equal({Jobs.CsvHeader, Jobs.InTransitRow, Jobs.InTransitRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
-        Assert.Equal(1, File.ReadAllText(Path.Combine(folder, "out.xml")).Split("<TrackResponse>").Length - 1)
+        Jobs.AssertAppendedAndRecreated(folder)
     End Sub
 End Class
