@@ -57,6 +57,19 @@ Public Class Jobs
         Return printed
     End Function
 
+    ''' <summary>After a quiet run on the three shipments and the unknown number: three successes, each reply indented.</summary>
+    Public Shared Sub AssertTracked(folder As String, printed As String)
+        Assert.Contains("1: The tracking number:" & Delivered & " processed successfully", printed)
+        Assert.Contains("2: The tracking number:" & InTransit & " processed successfully", printed)
+        Assert.Contains("3: The tracking number:" & DeliveredUnsigned & " processed successfully", printed)
+        Assert.DoesNotContain("Access Request XML is:", printed)
+        Assert.Contains("The application processed 4 records", printed)
+        Assert.Contains("The application successfully returned 3 records", printed)
+        Dim xml As String = File.ReadAllText(Path.Combine(folder, "out.xml"))
+        Assert.Equal(3, xml.Split("<TrackResponse>").Length - 1)
+        Assert.Contains(Environment.NewLine & "    <Response>" & Environment.NewLine & "        <ResponseStatusCode>1<", xml)
+    End Sub
+
     Public Shared Sub AssertVerbose(printed As String)
         Assert.Contains("Removing the leading 'T', the new tracking number is " & InTransit, printed)
         Assert.Contains("Access Request XML is: <?xml", printed)

@@ -34,17 +34,9 @@ Public Class TimeToTrackUPSTests
     Public Sub TracksAListQuietly()
         Dim folder As String = Jobs.NewFolder("T" & Jobs.Delivered, Jobs.InTransit, Jobs.DeliveredUnsigned, Jobs.Unknown)
         Dim printed As String = Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv")
-        Assert.Contains("1: The tracking number:" & Jobs.Delivered & " processed successfully", printed)
-        Assert.Contains("2: The tracking number:" & Jobs.InTransit & " processed successfully", printed)
-        Assert.Contains("3: The tracking number:" & Jobs.DeliveredUnsigned & " processed successfully", printed)
+        Jobs.AssertTracked(folder, printed)
         ' The status is read from a Shipment element, which a failure reply lacks: no message.
         Assert.Contains("4: The tracking number:" & Jobs.Unknown & " failed with the error message: " & Environment.NewLine, printed)
-        Assert.DoesNotContain("Access Request XML is:", printed)
-        Assert.Contains("The application processed 4 records", printed)
-        Assert.Contains("The application successfully returned 3 records", printed)
-        Dim xml As String = File.ReadAllText(Path.Combine(folder, "out.xml"))
-        Assert.Equal(3, xml.Split("<TrackResponse>").Length - 1)
-        Assert.Contains(Environment.NewLine & "    <Response>" & Environment.NewLine & "        <ResponseStatusCode>1<", xml)
         ' The delivered shipment with no SignedForByName gets no row.
         Assert.Equal({Jobs.CsvHeader, Jobs.DeliveredRow, Jobs.InTransitRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
         Assert.Contains("The application successfully returned 3 records", LogOf(folder))

@@ -30,16 +30,8 @@ Public Class VTrackTests
         Dim folder As String = Jobs.NewFolder("T" & Jobs.Delivered, Jobs.InTransit, Jobs.DeliveredUnsigned, Jobs.Unknown)
         Dim printed As String = Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv", "out.log")
         Assert.Contains("The Tracking URL is: http://localhost:18086/ups.app/xml/Track", printed)
-        Assert.Contains("1: The tracking number:" & Jobs.Delivered & " processed successfully", printed)
-        Assert.Contains("2: The tracking number:" & Jobs.InTransit & " processed successfully", printed)
-        Assert.Contains("3: The tracking number:" & Jobs.DeliveredUnsigned & " processed successfully", printed)
+        Jobs.AssertTracked(folder, printed)
         Assert.Contains("4: The tracking number:" & Jobs.Unknown & " failed with the error message: No tracking information available", printed)
-        Assert.DoesNotContain("Access Request XML is:", printed)
-        Assert.Contains("The application processed 4 records", printed)
-        Assert.Contains("The application successfully returned 3 records", printed)
-        Dim xml As String = File.ReadAllText(Path.Combine(folder, "out.xml"))
-        Assert.Equal(3, xml.Split("<TrackResponse>").Length - 1)
-        Assert.Contains(Environment.NewLine & "    <Response>" & Environment.NewLine & "        <ResponseStatusCode>1<", xml)
         ' The delivered shipment with no SignedForByName still gets a row, with ReceivedBy empty.
         Assert.Equal({Jobs.CsvHeader, Jobs.DeliveredRow, Jobs.InTransitRow,
                       "1Z0A1B2C0100000003,Delivered,20261205,PORTLAND,OR,US,NEXT DAY AIR,2.30,KGS,1,,20261206,101000,PORTLAND,OR,US,,DOCK,,,,,,,,,,,,1,""PO6230"""},
