@@ -174,8 +174,9 @@ Module Module1
                 trackingNumber = line
                 WriteLine(CStr(_totalRecordCount) + ": Now checking tracking number:" + trackingNumber)
                 writeLogFile(CStr(_totalRecordCount) + ": Now checking tracking number:" + trackingNumber)
-                ' Only an uppercase leading T is removed, and only once; "TABC" becomes "ABC".
-                If trackingNumber.Substring(0, 1) = "T" Then
+                ' Only an uppercase leading T is removed, and only once; "TABC" becomes "ABC". A
+                ' blank line is posted as an empty tracking number.
+                If Left(trackingNumber, 1) = "T" Then
                     'Remove the leading T if there is one'
                     consoleLineEntry("Removing the leading 'T', the new tracking number is " + trackingNumber.Remove(0, 1))
                     writeLogFile("Removing the leading 'T', the new tracking number is " + trackingNumber.Remove(0, 1))
@@ -225,10 +226,19 @@ Module Module1
                         If strResponse <> "False" Then
                             consoleLineEntry("Response XML is: " + strResponse.ToString)
                             writeLogFile("The UPS API returned a response, see output log file for tracking number: " + trackingNumber)
-                            WriteLine(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " processed successfully")
-                            writeLogFile(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " processed successfully")
-                            outFile.WriteLine(UPS.PrettyXML(strResponse).ToString + vbNewLine)
-                            _totalSuccessfulRecords += 1
+                            ' A reply won on a retry is checked and written like a first reply.
+                            checkCSVFile(outputCSVFile)
+                            Dim retryErrorText As String = CheckXMLFIle(strResponse)
+                            If retryErrorText = "1" Then
+                                WriteLine(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " processed successfully")
+                                writeLogFile(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " processed successfully")
+                                outFile.WriteLine(UPS.PrettyXML(strResponse).ToString + vbNewLine)
+                                ProcessForCSVFile(strResponse, outputCSVFile)
+                                _totalSuccessfulRecords += 1
+                            Else
+                                WriteLine(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " failed with the error message: " + retryErrorText)
+                                writeLogFile(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " failed with the error message: " + retryErrorText)
+                            End If
                             'knock us out of the loop'
                             Exit Do
                         Else
@@ -238,18 +248,19 @@ Module Module1
                 End If
             Next
             outFile.Close()
+            inFile.Close()
         End If
     End Sub
 
     ''' <summary>
     ''' Returns "1" when the first Shipment reports status code 1, otherwise the status description.
     ''' If the response has no Shipment element the function returns Nothing, which the caller logs
-    ''' as an empty message.
+    ''' as an empty message. A reply that is not XML returns the parser's message.
     ''' </summary>
     Private Function CheckXMLFIle(ByVal strResponse As String) As String
         Dim doc As New XmlDocument()
-        doc.LoadXml(strResponse)
         Try
+            doc.LoadXml(strResponse)
             Dim nodes As XmlNodeList = doc.SelectNodes("//TrackResponse/Shipment")
             For Each element As XmlNode In nodes
                 ' An XPath starting with // searches the whole document, not the current element,
@@ -270,8 +281,8 @@ Module Module1
     End Function
     ''' <summary>
     ''' Writes one CSV row per Shipment. All paths are absolute, so each value comes from the first
-    ''' match in the document. If any expected node is missing, the exception is caught and no row
-    ''' is written for that shipment.
+    ''' match in the document. If any expected node is missing, the exception is caught and logged,
+    ''' and no row is written for that shipment.
     ''' </summary>
     Private Sub ProcessForCSVFile(ByVal strResponse As String, outputCSVFile As String)
         Dim trackingNumber As String
@@ -392,7 +403,7 @@ Module Module1
                 writeCSVFile(stringRecord, outputCSVFile)
             Next
         Catch ex As Exception
-
+            writeLogFile("Writing to the CSV file failed, the error message was: " + ex.Message)
         End Try
 
     End Sub
@@ -516,14 +527,17 @@ Module Module1
                 Dim requestStream As Stream = request.GetRequestStream()
 
                 requestStream.Write(bytes, 0, bytes.Length)
+                requestStream.Close()
 
                 Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
                 If response.StatusCode = HttpStatusCode.OK Then
                     Dim reader As New StreamReader(response.GetResponseStream())
                     PostXml = reader.ReadToEnd()
+                    response.Close()
                 Else
                     ' status code != OK 
                     Dim message As String = String.Format("POST failed. Received HTTP {0}", response.StatusCode)
+                    response.Close()
                     Throw New ApplicationException(message)
                 End If
             Catch ex As Exception
