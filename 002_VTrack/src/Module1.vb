@@ -181,8 +181,9 @@ Module Module1
             Console.WriteLine(_totalRecordCount & ": Now checking tracking number:" & currentTrackNumber)
             writeLogFile(_totalRecordCount & ": Now checking tracking number:" & currentTrackNumber)
 
-            ' Only one leading uppercase T is removed; a lowercase t is sent unchanged.
-            If currentTrackNumber.Substring(0, 1) = "T" Then
+            ' Only one leading uppercase T is removed; a lowercase t is sent unchanged. A blank
+            ' line is posted as an empty tracking number.
+            If Left(currentTrackNumber, 1) = "T" Then
                 consoleLineEntry("Removing the leading 'T', the new tracking number is " & currentTrackNumber.Remove(0, 1))
                 writeLogFile("Removing the leading 'T', the new tracking number is " & currentTrackNumber.Remove(0, 1))
                 currentTrackNumber = currentTrackNumber.Remove(0, 1)
@@ -226,8 +227,7 @@ Module Module1
 
                 Console.WriteLine("The UPS call failed, we will try three more times")
                 writeLogFile("The UPS call failed, we will try three more times")
-                ' A reply won on a retry is written to the XML file and counted as a success. It
-                ' skips the status check and gets no CSV row.
+                ' A reply won on a retry is checked and written like a first reply.
                 For i As Integer = 0 To 2
                     ' Each retry waits 30 seconds before posting the same request again.
                     Thread.Sleep(30000)
@@ -235,17 +235,26 @@ Module Module1
                     If response_Xml <> "False" Then
                         consoleLineEntry("Response XML is: " & response_Xml.ToString())
                         writeLogFile("The UPS API returned a response, see output log file for tracking number: " & currentTrackNumber & "")
-                        Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
-                        writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
-                        'Write the returned XML to the out put file in a pretty way
-                        sw1.WriteLine(UPS.PrettyXML(response_Xml).ToString() & vbCrLf)
-                        _totalSuccessfulRecords = _totalSuccessfulRecords + 1
+                        checkCSVFile(outputCSVFile)
+                        Dim retryStatus As String = CheckXMLFIle(response_Xml)
+                        If retryStatus = "1" Then
+                            Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
+                            writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
+                            'Write the returned XML to the out put file in a pretty way, then write the results to the output CSV file
+                            sw1.WriteLine(UPS.PrettyXML(response_Xml).ToString() & vbCrLf)
+                            ProcessForCSVFile(response_Xml, outputCSVFile)
+                            _totalSuccessfulRecords = _totalSuccessfulRecords + 1
+                        Else
+                            Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " failed with the error message: " & retryStatus)
+                            writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " failed with the error message: " & retryStatus)
+                        End If
                         Exit For
                     End If
                 Next
             End If
         Next
         sw1.Close()
+        sr1.Close()
     End Sub
     ' Procedure is used to check the returned request XML to make sure that it is valid and contains no status issues.
     'Once we determine that there are no issues, we can move to writing the CSV file
@@ -254,11 +263,10 @@ Module Module1
         Dim Response_Status_Code As String
         Dim xDoc As New XmlDocument()
 
-        ' A parse failure here is outside the Try below and passes to the caller.
-        xDoc.LoadXml(strResponse)
-
-        'If the request xml is clean, then it is returned with the success code.
+        'If the request xml is clean, then it is returned with the success code. A reply that is
+        'not XML returns the parser's message.
         Try
+            xDoc.LoadXml(strResponse)
             Dim nodelist As XmlNodeList = xDoc.SelectNodes("//TrackResponse/Response")
 
             For Each node As XmlNode In nodelist
@@ -501,6 +509,7 @@ Module Module1
 
                 ' Transmit the XML string.
                 requestStream.Write(bytes, 0, bytes.Length)
+                requestStream.Close()
 
                 ' Ensure the request completed successfully.
                 Dim response As HttpWebResponse = DirectCast(request.GetResponse(), HttpWebResponse)
@@ -509,12 +518,15 @@ Module Module1
                 If response.StatusCode <> HttpStatusCode.OK Then
 
                     Dim message As String = String.Format("POST failed. Received HTTP {0}", response.StatusCode)
+                    response.Close()
                     Throw New ApplicationException(message)
                 End If
 
                 ' Return response XML
                 Dim responseStreamReader As New StreamReader(response.GetResponseStream())
-                Return responseStreamReader.ReadToEnd()
+                Dim responseText As String = responseStreamReader.ReadToEnd()
+                response.Close()
+                Return responseText
             Catch ex As Exception
                 Console.WriteLine("The request to UPS failed with the error message: " & ex.Message)
                 writeLogFile("The request to UPS failed with the error message: " & ex.Message)
