@@ -1,3 +1,6 @@
+' One test at a time, because a retry test stops the stand-in that all of them use.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Starts the built programs as a user does, with dotnet and their dll, in a fresh folder with
 ''' standard input closed, and the UPS stand-in once for the test classes that use it.
@@ -21,10 +24,7 @@ Public Class Jobs
     Public Sub New()
         SyncLock GetType(Jobs)
             users += 1
-            If standIn Is Nothing Then
-                standIn = Start(Built("stubs/UPSTrack", "UPSTrack"), AppContext.BaseDirectory)
-                standIn.StandardOutput.ReadLine() ' its first line says that it listens
-            End If
+            If standIn Is Nothing Then StartStandIn()
         End SyncLock
     End Sub
 
@@ -57,13 +57,34 @@ Public Class Jobs
         Return printed
     End Function
 
-    ''' <summary>After a quiet run on the three shipments and the unknown number: three successes, each reply indented.</summary>
+    ''' <summary>Runs the program with the stand-in down until its first post has failed, so that the reply comes on a retry.</summary>
+    Public Shared Function RunWithTheServiceDownAtFirst(dll As String, folder As String, ParamArray args() As String) As String
+        Dim program As Process
+        Dim printed As String = ""
+        SyncLock GetType(Jobs)
+            standIn.Kill()
+            standIn.WaitForExit()
+            program = Start(dll, folder, args)
+            Dim line As String
+            Do
+                line = program.StandardOutput.ReadLine()
+                printed &= line & Environment.NewLine
+            Loop Until line Is Nothing OrElse line = "The UPS call failed, we will try three more times"
+            StartStandIn()
+        End SyncLock
+        printed &= program.StandardOutput.ReadToEnd()
+        program.WaitForExit()
+        Return printed
+    End Function
+
+    ''' <summary>After a quiet run on the three shipments, the unknown number and a blank line: three successes, each reply indented.</summary>
     Public Shared Sub AssertTracked(folder As String, printed As String)
         Assert.Contains("1: The tracking number:" & Delivered & " processed successfully", printed)
         Assert.Contains("2: The tracking number:" & InTransit & " processed successfully", printed)
         Assert.Contains("3: The tracking number:" & DeliveredUnsigned & " processed successfully", printed)
         Assert.DoesNotContain("Access Request XML is:", printed)
-        Assert.Contains("The application processed 4 records", printed)
+        Assert.Contains("5: The tracking number: failed with the error message: ", printed)
+        Assert.Contains("The application processed 5 records", printed)
         Assert.Contains("The application successfully returned 3 records", printed)
         Dim xml As String = File.ReadAllText(Path.Combine(folder, "out.xml"))
         Assert.Equal(3, xml.Split("<TrackResponse>").Length - 1)
@@ -89,6 +110,11 @@ Public Class Jobs
     Public Shared Sub AssertAppendedAndRecreated(folder As String)
         Assert.Equal({CsvHeader, InTransitRow, InTransitRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
         Assert.Equal(1, File.ReadAllText(Path.Combine(folder, "out.xml")).Split("<TrackResponse>").Length - 1)
+    End Sub
+
+    Private Shared Sub StartStandIn()
+        standIn = Start(Built("stubs/UPSTrack", "UPSTrack"), AppContext.BaseDirectory)
+        standIn.StandardOutput.ReadLine() ' its first line says that it listens
     End Sub
 
     Private Shared Function Start(dll As String, folder As String, ParamArray args() As String) As Process

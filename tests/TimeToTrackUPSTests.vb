@@ -32,14 +32,25 @@ Public Class TimeToTrackUPSTests
 
     <Fact>
     Public Sub TracksAListQuietly()
-        Dim folder As String = Jobs.NewFolder("T" & Jobs.Delivered, Jobs.InTransit, Jobs.DeliveredUnsigned, Jobs.Unknown)
+        Dim folder As String = Jobs.NewFolder("T" & Jobs.Delivered, Jobs.InTransit, Jobs.DeliveredUnsigned, Jobs.Unknown, "")
         Dim printed As String = Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv")
         Jobs.AssertTracked(folder, printed)
         ' The status is read from a Shipment element, which a failure reply lacks: no message.
         Assert.Contains("4: The tracking number:" & Jobs.Unknown & " failed with the error message: " & Environment.NewLine, printed)
-        ' The delivered shipment with no SignedForByName gets no row.
+        ' The delivered shipment with no SignedForByName gets no row, and the log says why.
         Assert.Equal({Jobs.CsvHeader, Jobs.DeliveredRow, Jobs.InTransitRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
-        Assert.Contains("The application successfully returned 3 records", LogOf(folder))
+        Dim log As String = LogOf(folder)
+        Assert.Contains("Writing to the CSV file failed, the error message was: ", log)
+        Assert.Contains("The application successfully returned 3 records", log)
+    End Sub
+
+    <Fact>
+    Public Sub ARetriedReplyIsCheckedAndWrittenLikeAFirstOne()
+        Dim folder As String = Jobs.NewFolder(Jobs.Delivered)
+        Dim printed As String = Jobs.RunWithTheServiceDownAtFirst(Program, folder, "input.txt", "out.xml", "out.csv")
+        Assert.Contains("1: The tracking number:" & Jobs.Delivered & " processed successfully", printed)
+        Assert.Contains("The application successfully returned 1 records", printed)
+        Assert.Equal({Jobs.CsvHeader, Jobs.DeliveredRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
     End Sub
 
     <Fact>

@@ -27,7 +27,7 @@ Public Class VTrackTests
 
     <Fact>
     Public Sub TracksAListQuietly()
-        Dim folder As String = Jobs.NewFolder("T" & Jobs.Delivered, Jobs.InTransit, Jobs.DeliveredUnsigned, Jobs.Unknown)
+        Dim folder As String = Jobs.NewFolder("T" & Jobs.Delivered, Jobs.InTransit, Jobs.DeliveredUnsigned, Jobs.Unknown, "")
         Dim printed As String = Jobs.Run(Program, folder, "input.txt", "out.xml", "out.csv", "out.log")
         Assert.Contains("The Tracking URL is: http://localhost:18086/ups.app/xml/Track", printed)
         Jobs.AssertTracked(folder, printed)
@@ -37,6 +37,15 @@ Public Class VTrackTests
                       "1Z0A1B2C0100000003,Delivered,20261205,PORTLAND,OR,US,NEXT DAY AIR,2.30,KGS,1,,20261206,101000,PORTLAND,OR,US,,DOCK,,,,,,,,,,,,1,""PO6230"""},
                      File.ReadAllLines(Path.Combine(folder, "out.csv")))
         Assert.Contains("The application successfully returned 3 records", File.ReadAllText(Path.Combine(folder, "out.log")))
+    End Sub
+
+    <Fact>
+    Public Sub ARetriedReplyIsCheckedAndWrittenLikeAFirstOne()
+        Dim folder As String = Jobs.NewFolder(Jobs.Delivered)
+        Dim printed As String = Jobs.RunWithTheServiceDownAtFirst(Program, folder, "input.txt", "out.xml", "out.csv", "out.log")
+        Assert.Contains("1: The tracking number:" & Jobs.Delivered & " processed successfully", printed)
+        Assert.Contains("The application successfully returned 1 records", printed)
+        Assert.Equal({Jobs.CsvHeader, Jobs.DeliveredRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
     End Sub
 
     <Fact>
