@@ -91,6 +91,13 @@ Public Class Jobs
         Assert.Contains(Environment.NewLine & "    <Response>" & Environment.NewLine & "        <ResponseStatusCode>1<", xml)
     End Sub
 
+    ''' <summary>After a run on the delivered number whose reply came on a retry: a success with its CSV row.</summary>
+    Public Shared Sub AssertRetried(folder As String, printed As String)
+        Assert.Contains("1: The tracking number:" & Delivered & " processed successfully", printed)
+        Assert.Contains("The application successfully returned 1 records", printed)
+        Assert.Equal({CsvHeader, DeliveredRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
+    End Sub
+
     Public Shared Sub AssertVerbose(printed As String)
         Assert.Contains("Removing the leading 'T', the new tracking number is " & InTransit, printed)
         Assert.Contains("Access Request XML is: <?xml", printed)

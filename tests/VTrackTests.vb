@@ -42,10 +42,7 @@ Public Class VTrackTests
     <Fact>
     Public Sub ARetriedReplyIsCheckedAndWrittenLikeAFirstOne()
         Dim folder As String = Jobs.NewFolder(Jobs.Delivered)
-        Dim printed As String = Jobs.RunWithTheServiceDownAtFirst(Program, folder, "input.txt", "out.xml", "out.csv", "out.log")
-        Assert.Contains("1: The tracking number:" & Jobs.Delivered & " processed successfully", printed)
-        Assert.Contains("The application successfully returned 1 records", printed)
-        Assert.Equal({Jobs.CsvHeader, Jobs.DeliveredRow}, File.ReadAllLines(Path.Combine(folder, "out.csv")))
+        Jobs.AssertRetried(folder, Jobs.RunWithTheServiceDownAtFirst(Program, folder, "input.txt", "out.xml", "out.csv", "out.log"))
     End Sub
 
     <Fact>
