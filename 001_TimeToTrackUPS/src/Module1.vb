@@ -199,7 +199,7 @@ Module Module1
                     ' The CSV file and its header are created only once a response arrives. A run
                     ' with no responses leaves no CSV file.
                     checkCSVFile(outputCSVFile)
-                    Dim errorText As String = CheckXMLFIle(strResponse)
+                    Dim errorText As String = CheckXMLFile(strResponse)
                     ' "1" is the success code. Anything else is a status description or an
                     ' exception message.
                     If errorText = "1" Then
@@ -228,7 +228,7 @@ Module Module1
                             writeLogFile("The UPS API returned a response, see output log file for tracking number: " + trackingNumber)
                             ' A reply won on a retry is checked and written like a first reply.
                             checkCSVFile(outputCSVFile)
-                            Dim retryErrorText As String = CheckXMLFIle(strResponse)
+                            Dim retryErrorText As String = CheckXMLFile(strResponse)
                             If retryErrorText = "1" Then
                                 WriteLine(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " processed successfully")
                                 writeLogFile(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " processed successfully")
@@ -257,7 +257,7 @@ Module Module1
     ''' If the response has no Shipment element the function returns Nothing, which the caller logs
     ''' as an empty message. A reply that is not XML returns the parser's message.
     ''' </summary>
-    Private Function CheckXMLFIle(ByVal strResponse As String) As String
+    Private Function CheckXMLFile(ByVal strResponse As String) As String
         Dim doc As New XmlDocument()
         Try
             doc.LoadXml(strResponse)
@@ -268,15 +268,15 @@ Module Module1
                 ' Shipment.
                 Dim ErrorCode As String = element.SelectSingleNode("//TrackResponse/Response/ResponseStatusCode").InnerText
                 If ErrorCode = "1" Then
-                    CheckXMLFIle = ErrorCode
+                    CheckXMLFile = ErrorCode
                     Exit For
                 End If
-                CheckXMLFIle = element.SelectSingleNode("//TrackResponse/Response/ResponseStatusDescription").InnerText
+                CheckXMLFile = element.SelectSingleNode("//TrackResponse/Response/ResponseStatusDescription").InnerText
                 Exit For
             Next
         Catch ex As Exception
-            CheckXMLFIle = ex.Message
-            Return CheckXMLFIle
+            CheckXMLFile = ex.Message
+            Return CheckXMLFile
         End Try
     End Function
     ''' <summary>

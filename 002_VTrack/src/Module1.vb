@@ -209,9 +209,9 @@ Module Module1
                 checkCSVFile(outputCSVFile)
 
                 'Send the XML result to be checked to see if it returned valid data
-                Dim xmlStatus As String = CheckXMLFIle(response_Xml)
+                Dim xmlStatus As String = CheckXMLFile(response_Xml)
 
-                ' Only "1" from CheckXMLFIle means success. Any other text is the error to report.
+                ' Only "1" from CheckXMLFile means success. Any other text is the error to report.
                 If xmlStatus = "1" Then 'the file returned and is valid
                     Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                     writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
@@ -236,7 +236,7 @@ Module Module1
                         consoleLineEntry("Response XML is: " & response_Xml.ToString())
                         writeLogFile("The UPS API returned a response, see output log file for tracking number: " & currentTrackNumber & "")
                         checkCSVFile(outputCSVFile)
-                        Dim retryStatus As String = CheckXMLFIle(response_Xml)
+                        Dim retryStatus As String = CheckXMLFile(response_Xml)
                         If retryStatus = "1" Then
                             Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                             writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
@@ -258,7 +258,7 @@ Module Module1
     End Sub
     ' Procedure is used to check the returned request XML to make sure that it is valid and contains no status issues.
     'Once we determine that there are no issues, we can move to writing the CSV file
-    Private Function CheckXMLFIle(ByVal strResponse As String) As String
+    Private Function CheckXMLFile(ByVal strResponse As String) As String
         Dim returnData As String
         Dim Response_Status_Code As String
         Dim xDoc As New XmlDocument()
