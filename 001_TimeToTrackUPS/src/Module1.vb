@@ -44,15 +44,15 @@ Module Module1
                     writeLogFile("The application was started at: " + _startTime)
                     WriteLine("The input parameters seem correct, no verbosity is selected")
                     writeLogFile("The input parameters seem correct, no verbosity is selected")
-                    Dim tempInputFileName As String = ""
+                    Dim inputFileName As String = ""
                     Dim OutPutXMLFile As String = ""
-                    Dim OutPutCVSFile As String = ""
+                    Dim OutPutCSVFile As String = ""
                     For icount = 0 To sArgs.Length - 1
                         Select Case icount
                             Case 0
                                 WriteLine("The input filename = " + sArgs(icount))
                                 writeLogFile("The input filename = " + sArgs(icount))
-                                tempInputFileName = sArgs(icount)
+                                inputFileName = sArgs(icount)
                             Case 1
                                 WriteLine("The output xml filename = " + sArgs(icount))
                                 writeLogFile("The output xml filename = " + sArgs(icount))
@@ -60,10 +60,10 @@ Module Module1
                             Case 2
                                 WriteLine("The output csv filename = " + sArgs(icount))
                                 writeLogFile("The output csv filename = " + sArgs(icount))
-                                OutPutCVSFile = sArgs(icount)
+                                OutPutCSVFile = sArgs(icount)
                         End Select
                     Next
-                    processInputFile(tempInputFileName, OutPutXMLFile, OutPutCVSFile)
+                    processInputFile(inputFileName, OutPutXMLFile, OutPutCSVFile)
                     ' The five second pause comes before closeProgram reads the end time, so the
                     ' reported run time includes it.
                     System.Threading.Thread.Sleep(5000)
@@ -71,16 +71,15 @@ Module Module1
                 Else
                     If sArgs.Length = 4 Then
                         WriteLine("The input parameters seem correct, console verbosity has been engaged")
-                        Dim tempInputFileName As String = ""
+                        Dim inputFileName As String = ""
                         Dim OutPutXMLFile As String = ""
-                        Dim OutPutCVSFile As String = ""
-                        Dim Verbosity As String = ""
+                        Dim OutPutCSVFile As String = ""
                         For icount = 0 To sArgs.Length - 1
                             Select Case icount
                                 Case 0
                                     WriteLine("The input filename = " + sArgs(icount))
                                     writeLogFile("The input filename = " + sArgs(icount))
-                                    tempInputFileName = sArgs(icount)
+                                    inputFileName = sArgs(icount)
                                 Case 1
                                     WriteLine("The output xml filename = " + sArgs(icount))
                                     writeLogFile("The output xml filename = " + sArgs(icount))
@@ -88,7 +87,7 @@ Module Module1
                                 Case 2
                                     WriteLine("The output csv filename = " + sArgs(icount))
                                     writeLogFile("The output csv filename = " + sArgs(icount))
-                                    OutPutCVSFile = sArgs(icount)
+                                    OutPutCSVFile = sArgs(icount)
                                 Case 3
                                     ' Only the exact text "-v" turns verbosity on; any other
                                     ' fourth argument still runs quietly.
@@ -99,7 +98,7 @@ Module Module1
                                     End If
                             End Select
                         Next
-                        processInputFile(tempInputFileName, OutPutXMLFile, OutPutCVSFile)
+                        processInputFile(inputFileName, OutPutXMLFile, OutPutCSVFile)
                         System.Threading.Thread.Sleep(5000)
                         closeProgram()
                     Else
