@@ -68,7 +68,6 @@ Module Module1
             Dim inputFileName As String = ""
             Dim outPutXMLFileName As String = ""
             Dim outputCSVFileName As String = ""
-            Dim outputFileFolder As String = ""
 
             For i = 0 To sArgs.Length - 1
                 Select Case i
@@ -163,10 +162,10 @@ Module Module1
         checkOutputFile(outPutXMLFile)
 
 
-        Dim sr1 As New StreamReader(inputFile)
+        Dim inputReader As New StreamReader(inputFile)
         ' The XML output receives one indented document per successful reply, followed by a blank
         ' line. The file as a whole is a series of documents rather than one.
-        Dim sw1 As New StreamWriter(outPutXMLFile)
+        Dim xmlWriter As New StreamWriter(outPutXMLFile)
 
         '@@@@ This line is required For TLS communications -otherwise you may have communications errors.
         ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
@@ -216,7 +215,7 @@ Module Module1
                     Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                     writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                     'Write the returned XML to the out put file in a pretty way, then write the results to the output CSV file
-                    sw1.WriteLine(UPS.PrettyXML(response_Xml).ToString() & vbCrLf)
+                    xmlWriter.WriteLine(UPS.PrettyXML(response_Xml).ToString() & vbCrLf)
                     ProcessForCSVFile(response_Xml, outputCSVFile)
                     _totalSuccessfulRecords = _totalSuccessfulRecords + 1
                 Else
@@ -241,7 +240,7 @@ Module Module1
                             Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                             writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                             'Write the returned XML to the out put file in a pretty way, then write the results to the output CSV file
-                            sw1.WriteLine(UPS.PrettyXML(response_Xml).ToString() & vbCrLf)
+                            xmlWriter.WriteLine(UPS.PrettyXML(response_Xml).ToString() & vbCrLf)
                             ProcessForCSVFile(response_Xml, outputCSVFile)
                             _totalSuccessfulRecords = _totalSuccessfulRecords + 1
                         Else
@@ -253,8 +252,8 @@ Module Module1
                 Next
             End If
         Next
-        sw1.Close()
-        sr1.Close()
+        xmlWriter.Close()
+        inputReader.Close()
     End Sub
     ' Procedure is used to check the returned request XML to make sure that it is valid and contains no status issues.
     'Once we determine that there are no issues, we can move to writing the CSV file
@@ -383,8 +382,8 @@ Module Module1
                 ' fields after Del_Loc fill CustomerName through CODCurrencyType. The reference
                 ' numbers are wrapped in quotes so their commas stay in one field. For values A
                 ' and B, n is 2 and the last field is "A,B".
-                Dim tempString As String = Tracking_Number & "," & Shipment_Status & "," & Ship_Date & "," & Ship_To_City & "," & Ship_To_StateProv & "," & Ship_To_Country & "," & Service_Level & "," & Package_Weight & "," & Weight_Measure & "," & Number_of_Pkgs_In_Shipment & "," & "," & Del_Date & "," & Del_Time & "," & Del_To_City & "," & Del_To_State_Prov & "," & Del_To_Country & "," & Rec_By & "," & Del_Loc & "," & "," & "," & "," & "," & "," & "," & "," & "," & "," & "," & "," & n & "," & """" & CSVReferenceNumbers.Trim(",") & """"
-                writeCSVFile(tempString, outputCSVFile)
+                Dim csvRecord As String = Tracking_Number & "," & Shipment_Status & "," & Ship_Date & "," & Ship_To_City & "," & Ship_To_StateProv & "," & Ship_To_Country & "," & Service_Level & "," & Package_Weight & "," & Weight_Measure & "," & Number_of_Pkgs_In_Shipment & "," & "," & Del_Date & "," & Del_Time & "," & Del_To_City & "," & Del_To_State_Prov & "," & Del_To_Country & "," & Rec_By & "," & Del_Loc & "," & "," & "," & "," & "," & "," & "," & "," & "," & "," & "," & "," & n & "," & """" & CSVReferenceNumbers.Trim(",") & """"
+                writeCSVFile(csvRecord, outputCSVFile)
             Next
         Catch ex As Exception
             ' Any element that is read without a Nothing check and is missing from the reply lands
@@ -418,9 +417,9 @@ Module Module1
             fFileStream.Close()
             'add the column headers to the output CSV file
             Dim columnHeader As String = "~TrackingNumber,Status,ShipDate,ShipToCity,ShipToStateProv,ShipToCountry,ServiceLevelDescription,PackageWeight,WeightMeasure,NumberOfPackagesInShipment,NextScheduledDelivery,DeliveredDate,DeliveredTime,DeliveredToCity,DeliveredToStateProv,DeliveredToCountry,ReceivedBy,DeliveredLocation,CustomerName,CustomerAttentionName,CustomerAddress1,CustomerAddress2,CustomerAddress3,CustomerPolDiv3,CustomerPostalCode,CODStatus,CODControlNumber,CODAmount,CODCurrencyType,Number of reference numbers,Reference Numbers:"
-            Dim sw1 As New StreamWriter(CSVFileName, True)
-            sw1.WriteLine(columnHeader)
-            sw1.Close()
+            Dim csvWriter As New StreamWriter(CSVFileName, True)
+            csvWriter.WriteLine(columnHeader)
+            csvWriter.Close()
         Else
             consoleLineEntry("The CSV file " & CSVFileName & " already exists and will be appended to.")
             writeLogFile("The CSV file " & CSVFileName & " already exists and will be appended to.")
