@@ -91,7 +91,7 @@ Module Module1
                                 Case 3
                                     ' Only the exact text "-v" turns verbosity on; any other
                                     ' fourth argument still runs quietly.
-                                    If sArgs(icount) = LCase("-v") Then
+                                    If sArgs(icount) = "-v" Then
                                         WriteLine("Console verbosity is on, you will see all events")
                                         writeLogFile("Console verbosity is on, you will see all events")
                                         _consoleVerbosity = True
@@ -186,14 +186,14 @@ Module Module1
                 'Send the request XML to the post function'
 
                 strAccess = UPS.AccessRequestXmlString(trackingNumber)
-                consoleLineEntry("Access Request XML is: " + strAccess.ToString)
+                consoleLineEntry("Access Request XML is: " + strAccess)
                 writeLogFile("Access Request XML was built for tracking number: " + trackingNumber)
                 ' PostXml signals any failure by returning the literal string "False", so a
                 ' response body of exactly "False" is also treated as a failure.
                 strResponse = UPS.PostXml(UPSURL, strAccess)
 
                 If strResponse <> "False" Then
-                    consoleLineEntry("Response XML is: " + strResponse.ToString)
+                    consoleLineEntry("Response XML is: " + strResponse)
                     writeLogFile("The UPS API returned a response, see output log file for tracking number: " + trackingNumber)
                     ' The CSV file and its header are created only once a response arrives. A run
                     ' with no responses leaves no CSV file.
@@ -206,7 +206,7 @@ Module Module1
                         writeLogFile(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " processed successfully")
                         ' Only responses that pass the status check go into the XML file and the
                         ' CSV.
-                        outFile.WriteLine(UPS.PrettyXML(strResponse).ToString + vbNewLine)
+                        outFile.WriteLine(UPS.PrettyXML(strResponse) + vbNewLine)
                         ProcessForCSVFile(strResponse, outputCSVFile)
                         _totalSuccessfulRecords += 1
                     Else
@@ -223,7 +223,7 @@ Module Module1
                         System.Threading.Thread.Sleep(30000)
                         strResponse = UPS.PostXml(UPSURL, strAccess)
                         If strResponse <> "False" Then
-                            consoleLineEntry("Response XML is: " + strResponse.ToString)
+                            consoleLineEntry("Response XML is: " + strResponse)
                             writeLogFile("The UPS API returned a response, see output log file for tracking number: " + trackingNumber)
                             ' A reply won on a retry is checked and written like a first reply.
                             checkCSVFile(outputCSVFile)
@@ -231,7 +231,7 @@ Module Module1
                             If retryErrorText = "1" Then
                                 WriteLine(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " processed successfully")
                                 writeLogFile(CStr(_totalRecordCount) + ": The tracking number:" + trackingNumber + " processed successfully")
-                                outFile.WriteLine(UPS.PrettyXML(strResponse).ToString + vbNewLine)
+                                outFile.WriteLine(UPS.PrettyXML(strResponse) + vbNewLine)
                                 ProcessForCSVFile(strResponse, outputCSVFile)
                                 _totalSuccessfulRecords += 1
                             Else
@@ -397,7 +397,7 @@ Module Module1
                     "" + "," +
                     "" + "," &
                     iCount & "," +
-                    "" & """" & refNumber.Trim(","c) & """" + ""
+                    """" & refNumber.Trim(","c) & """"
 
                 writeCSVFile(stringRecord, outputCSVFile)
             Next

@@ -84,9 +84,9 @@ Module Module1
                         Console.WriteLine("The output log filename = " & sArgs(i))
                         _logFileName = sArgs(i)
                     Case 4
-                        ' LCase("-v") is just "-v", so the match is case-sensitive. "-V" or any
+                        ' The match is case-sensitive. "-V" or any
                         ' other fifth argument is accepted silently and leaves verbosity off.
-                        If sArgs(i) = LCase("-v") Then
+                        If sArgs(i) = "-v" Then
                             Console.WriteLine("Console verbosity is on, you will see all events")
                             _consoleVerbosity = True
                         End If
@@ -194,15 +194,15 @@ Module Module1
             ' Get the line of Access Request XML filled out with the proper Access Key, User Id, Password and Valid
             Dim Access_Request_Xml As String = UPS.AccessRequestXmlString(currentTrackNumber)
 
-            consoleLineEntry("Access Request XML is: " & Access_Request_Xml.ToString())
+            consoleLineEntry("Access Request XML is: " & Access_Request_Xml)
             writeLogFile("Access Request XML was built for tracking number: " & currentTrackNumber)
             Dim response_Xml As String = UPS.PostXml(rootURL, Access_Request_Xml)
 
             ' PostXml signals every failure with the text "False" rather than an exception, so a
             ' reply whose body is exactly that text counts as a failed call.
             If response_Xml <> "False" Then
-                consoleLineEntry("Response XML is: " & response_Xml.ToString())
-                writeLogFile("The UPS API returned a response, see output log file for tracking number: " & currentTrackNumber & "")
+                consoleLineEntry("Response XML is: " & response_Xml)
+                writeLogFile("The UPS API returned a response, see output log file for tracking number: " & currentTrackNumber)
 
                 'checking the output CSV file
                 checkCSVFile(outputCSVFile)
@@ -215,7 +215,7 @@ Module Module1
                     Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                     writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                     'Write the returned XML to the out put file in a pretty way, then write the results to the output CSV file
-                    xmlWriter.WriteLine(UPS.PrettyXML(response_Xml).ToString() & vbCrLf)
+                    xmlWriter.WriteLine(UPS.PrettyXML(response_Xml) & vbCrLf)
                     ProcessForCSVFile(response_Xml, outputCSVFile)
                     _totalSuccessfulRecords = _totalSuccessfulRecords + 1
                 Else
@@ -232,15 +232,15 @@ Module Module1
                     Thread.Sleep(30000)
                     response_Xml = UPS.PostXml(rootURL, Access_Request_Xml)
                     If response_Xml <> "False" Then
-                        consoleLineEntry("Response XML is: " & response_Xml.ToString())
-                        writeLogFile("The UPS API returned a response, see output log file for tracking number: " & currentTrackNumber & "")
+                        consoleLineEntry("Response XML is: " & response_Xml)
+                        writeLogFile("The UPS API returned a response, see output log file for tracking number: " & currentTrackNumber)
                         checkCSVFile(outputCSVFile)
                         Dim retryStatus As String = CheckXMLFile(response_Xml)
                         If retryStatus = "1" Then
                             Console.WriteLine(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                             writeLogFile(_totalRecordCount & ": The tracking number:" & currentTrackNumber & " processed successfully")
                             'Write the returned XML to the out put file in a pretty way, then write the results to the output CSV file
-                            xmlWriter.WriteLine(UPS.PrettyXML(response_Xml).ToString() & vbCrLf)
+                            xmlWriter.WriteLine(UPS.PrettyXML(response_Xml) & vbCrLf)
                             ProcessForCSVFile(response_Xml, outputCSVFile)
                             _totalSuccessfulRecords = _totalSuccessfulRecords + 1
                         Else
@@ -455,7 +455,7 @@ Module Module1
     End Sub
 
     Public Class UPS
-        Public Shared Function AccessRequestXmlString(trackingNumber As String) As [String]
+        Public Shared Function AccessRequestXmlString(trackingNumber As String) As String
             Dim xml As New StringBuilder()
             ' A missing setting comes back as Nothing and is joined in as empty text, so the
             ' request is still sent.
@@ -488,7 +488,7 @@ Module Module1
             xml.Append("</TrackRequest> ")
             Return xml.ToString()
         End Function
-        Public Shared Function PostXml(url As String, xml As String) As [String]
+        Public Shared Function PostXml(url As String, xml As String) As String
             Try
 
                 ' Convert the xml string into a byte array.
